@@ -1,0 +1,16 @@
+CREATE TABLE MstHoliday (
+    Month INT NULL,
+    Day INT NULL,
+    Week INT NULL,
+    DayOfTheWeek INT NULL,
+    HolidayName NVARCHAR(50) NULL,
+    ModDate DATETIME NULL,
+    PCNAME NVARCHAR(50) NULL,
+    DEL_FLG INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE MstCollectKind (
+    ManegementYM INT NOT NULL,
+    SeikyuSime INT NOT NULL,
+    DEL_FLG INT NOT NULL DEFAULT 0
+);
