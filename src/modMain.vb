@@ -154,7 +154,7 @@ ExitSub:
         clsDBInfo.GS_DRClose(OdbcDR)
 
 ExitSub:
-
+        If OdbcDR IsNot Nothing AndAlso Not OdbcDR.IsClosed Then clsDBInfo.GS_DRClose(OdbcDR)
 
     End Function
 
