@@ -13,7 +13,6 @@ Module modMain
         cmdLineArgs = System.Environment.GetCommandLineArgs()
         WkApprName = System.IO.Path.GetFileName(cmdLineArgs(0))        '実行EXE名
         Dim blnRe As Boolean = False
-        Dim blnPatternTwo As Boolean = False
         DBSV.LoginID = "APP_DB"
         DBSV.LoginPass = "YOUR_DB_PASSWORD"
 
